@@ -62,4 +62,18 @@ Public Class ProgramTests
         Assert.Contains("Error Line                   : 2", output)
     End Sub
 
+    <Fact>
+    Public Sub AppRunsASimulatedOscilloscopeSession()
+        Dim output = RunProgram("App", Directory.CreateTempSubdirectory().FullName)
+        Dim lines = output.Split(vbLf).Select(Function(line) line.TrimEnd(vbCr)).ToList()
+        Assert.Contains("Serial#          : MY00000B12", lines)
+        Assert.Equal(1000, Double.Parse(lines.Single(Function(line) line.StartsWith("Frequency -> ")).Substring(13)), 6)
+        Dim first = lines.IndexOf("Waveform Points:") + 1
+        For i = 0 To 49
+            Assert.Equal(2 * Math.Sin(2 * Math.PI * 1000 * i * 0.00001), Double.Parse(lines(first + i)), 9)
+        Next
+        Assert.Contains("ErrorQuery       : 0, No error", lines)
+        Assert.Contains("Closing initialized driver...", lines)
+    End Sub
+
 End Class
