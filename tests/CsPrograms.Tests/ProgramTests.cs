@@ -49,4 +49,16 @@ public class ProgramTests
         Assert.Equal(1000, raw.Length);
         Assert.Equal(128, raw[0]);
     }
+
+    [Fact]
+    public void Example1RunsASimulatedFunctionGeneratorSession()
+    {
+        string[] lines = RunProgram("Example1", Directory.CreateTempSubdirectory().FullName);
+        for (int state = 1; state <= 4; state++)
+            Assert.Contains(lines, line => line.EndsWith("Saved to instrument state: " + state));
+        Assert.Contains(" State 3 Recalled and Enabled", lines);
+        // No instrument error was queued on the way.
+        Assert.Equal("ErrorQuery: 0, No error", lines.Single(line => line.StartsWith("ErrorQuery")));
+        Assert.Contains("  Driver Closed", lines);
+    }
 }
