@@ -58,7 +58,7 @@ Module Module1
 				Console.WriteLine(data(k))
 			Next
 
-			ReadInstruemtError(Session)
+			ReadInstrumentError(Session)
 
 		Catch Ex As Exception
 			Console.WriteLine()
@@ -85,7 +85,7 @@ Module Module1
 	''' ErrorNumber starts at 999 so the loop runs at least once, and it stops when ErrorQuery
 	''' returns 0.
 	''' </summary>
-	Public Sub ReadInstruemtError(ByVal agDrvr As IIviDriver)
+	Public Sub ReadInstrumentError(ByVal agDrvr As IIviDriver)
 
 		Dim ErrorNumber As Object
 		Dim ErrorMessage As Object
@@ -108,7 +108,7 @@ Module Module1
 
 		Loop 'Do While ErrorNumber
 
-	End Sub 'ReadInstruemtError
+	End Sub 'ReadInstrumentError
 
 End Module
 End Namespace
