@@ -55,16 +55,16 @@ class U2701ADemo
 			int nIND = 0;
 
 			// Read the measurement result
-			double maxTime = 0;
-			double minTime = 0;
+			double initialX = 0;
+			double xIncrement = 0;
 			// The same timeout value is passed to both waveform reads.
 			int readMaxTime = 2000;
 			double measurementResult = 0.0F;
 			Agilent.AgilentU2701A.Interop.IAgilentU2701AMeasurement meas = ivi.Measurements["Channel1"];
 			meas.ReadWaveformMeasurement(Agilent.AgilentU2701A.Interop.AgilentU2701AMeasurementEnum.AgilentU2701AMeasurementFrequency, readMaxTime, ref measurementResult);
 			// Because the array is passed by ref, the driver may return a different array than the
-			// 1250-element one allocated above; maxTime and minTime are outputs.
-			meas.ReadWaveform(readMaxTime, ref waveDataArray, ref maxTime, ref minTime);
+			// 1250-element one allocated above; initialX and xIncrement are outputs.
+			meas.ReadWaveform(readMaxTime, ref waveDataArray, ref initialX, ref xIncrement);
 
 			// Read the full waveform
 			meas.ReadFullWaveform(ref IND, ref nIND);

@@ -39,13 +39,13 @@ Module Module1
 			Session.Acquisition.StartTime = 0
 
 			'Now we read a 1000 point waveform on Channel 1 - this also makes a measurement for Frequency.
-			Dim vertOffset As Double
-			Dim vertScale As Double
+			Dim xIncrement As Double
+			Dim initialX As Double
 			' The upper bound of 1250 gives 1251 elements, more than the 1000 points requested, so
 			' indexes 0 through 49 printed below are within the array.
 			Dim data(1250) As Double
 			With Session.Measurements.Item("Channel1")
-				.ReadWaveform(1000, data, vertScale, vertOffset)
+				.ReadWaveform(1000, data, initialX, xIncrement)
 				.ReadWaveformMeasurement(AgilentU2701AMeasurementEnum.AgilentU2701AMeasurementFrequency, 1000, FirstMeasure)
 
 			End With
