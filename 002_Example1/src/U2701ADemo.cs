@@ -59,7 +59,7 @@ class U2701ADemo
 			double xIncrement = 0;
 			// The same timeout value is passed to both waveform reads.
 			int readMaxTime = 2000;
-			double measurementResult = 0.0F;
+			double measurementResult = 0.0;
 			Agilent.AgilentU2701A.Interop.IAgilentU2701AMeasurement meas = ivi.Measurements["Channel1"];
 			meas.ReadWaveformMeasurement(Agilent.AgilentU2701A.Interop.AgilentU2701AMeasurementEnum.AgilentU2701AMeasurementFrequency, readMaxTime, ref measurementResult);
 			// Because the array is passed by ref, the driver may return a different array than the
